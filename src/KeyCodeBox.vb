@@ -1112,7 +1112,7 @@ Public Class KeyCodeBox
                                             j = i
                                             i = i - 1
                                             Do While i >= 0 AndAlso i < m_lKeyTableCount AndAlso m_lKeyTableCount >= 2
-                                                If (m_tKeys(i).lScanCode <> m_tKeys(j).lStatus) = lScanCode Then
+                                                If m_tKeys(i).lScanCode <> m_tKeys(j).lScanCode Then
                                                     Exit Do
                                                 End If
                                                 If m_tKeys(i).lStatus <> KEY_STATUS_DOWN Then
@@ -1721,7 +1721,7 @@ LError:
                     Else
                         oBuf.Append(IntegerToHex(CODE_STATUS_DOWN + CODE_ESC_MASK, 2))
                     End If
-                    oBuf.Append(IntegerToHex(iScanCode And &HFFS, 2))
+                    oBuf.Append(szDelimiter & IntegerToHex(iScanCode And &HFFS, 2))
                     lRealKeyCount = (lRealKeyCount + 2)
                 Case CODE_STATUS_UP
                     If bIsException Then
@@ -1732,7 +1732,7 @@ LError:
                     Else
                         oBuf.Append(IntegerToHex(CODE_STATUS_UP + CODE_ESC_MASK, 2))
                     End If
-                    oBuf.Append(IntegerToHex(iScanCode And &HFFS, 2))
+                    oBuf.Append(szDelimiter & IntegerToHex(iScanCode And &HFFS, 2))
                     lRealKeyCount = (lRealKeyCount + 2)
                 Case CODE_STATUS_PRESS
                     If m_tKeys(i).lASCII = -1 Then
@@ -1744,11 +1744,11 @@ LError:
                         Else
                             oBuf.Append(IntegerToHex(CODE_STATUS_PRESS + CODE_ESC_MASK, 2))
                         End If
-                        oBuf.Append(IntegerToHex(iScanCode And &HFFS, 2))
+                        oBuf.Append(szDelimiter & IntegerToHex(iScanCode And &HFFS, 2))
                         lRealKeyCount = (lRealKeyCount + 2)
                     ElseIf m_tKeys(i).lASCII >= CODE_ESC_MASK Then
                         oBuf.Append(IntegerToHex(CODE_ESC_MASK, 2))
-                        oBuf.Append(IntegerToHex(m_tKeys(i).lASCII And &HFFS, 2))
+                        oBuf.Append(szDelimiter & IntegerToHex(m_tKeys(i).lASCII And &HFFS, 2))
                         lRealKeyCount = (lRealKeyCount + 2)
                     Else
                         oBuf.Append(IntegerToHex(m_tKeys(i).lASCII And &HFFS, 2))
@@ -2830,6 +2830,7 @@ LError:
                         Case ">"c
                             bIsConcat = True
                             If bFlagCode = "<"c Then
+                                lKeyActivity = CODE_STATUS_ASCII
                                 szTag = sbTag.ToString
                                 lScanCode = ASCIICtrlNameToCode(szTag)
                             End If
@@ -2851,7 +2852,11 @@ LError:
                                 If lKeyActivity <> CODE_STATUS_PRESS Then
                                     szTag = Mid(szTag, 2)
                                 End If
-                                lScanCode = FindKeyNameScanCode1(szTag) And &HFFFF
+                                ' Only a found code is read as unsigned (Pause's &H8045); -1 stays -1.
+                                lScanCode = FindKeyNameScanCode1(szTag)
+                                If lScanCode <> -1 Then
+                                    lScanCode = lScanCode And &HFFFF
+                                End If
                             Else
                                 bIsConcat = True
                             End If
@@ -2891,7 +2896,8 @@ LError:
 
                         If lKeyActivity <> CODE_EXCEPTION_KEY Then
 
-                            Select Case iKeyCodeType
+                            ' A control character from <name> is no scan code and is never converted.
+                            Select Case If(lKeyActivity = CODE_STATUS_ASCII, KeyCodeTypeConstants.KeyCodeSet1, iKeyCodeType)
                                 Case KeyCodeTypeConstants.KeyCodeHID
                                     ' Key-Codes Set=3: The system defined Scan-Codes.
                                     lScanCode = ScanCode1ToHID(CShort(lScanCode))
