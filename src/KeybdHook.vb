@@ -148,6 +148,7 @@ Friend Class KeybdHook
             Dim bIsHandled As Boolean = False
             Dim lChar As Integer = 0
             Dim lASCII As Integer = -1
+            Dim iVKeyCode As Short = CShort(tKey.vkCode And &HFF)
             Dim iScanCode As Short = CShort(tKey.scanCode And &HFF)
 
             If (tKey.flags And LLKHF_EXTENDED) <> 0 Then
@@ -160,11 +161,11 @@ Friend Class KeybdHook
 
             Select Case wParam.ToInt32
                 Case WM_KEYDOWN, WM_SYSKEYDOWN
-                    RaiseEvent KeyDown(bIsHandled, CShort(tKey.vkCode And &HFF), iScanCode, lASCII)
-                    UpdateKeyState(tKey.vkCode And &HFF, True)
+                    RaiseEvent KeyDown(bIsHandled, iVKeyCode, iScanCode, lASCII)
+                    UpdateKeyState(iVKeyCode, True)
                 Case WM_KEYUP, WM_SYSKEYUP
-                    RaiseEvent KeyUp(bIsHandled, CShort(tKey.vkCode And &HFF), iScanCode, lASCII)
-                    UpdateKeyState(tKey.vkCode And &HFF, False)
+                    RaiseEvent KeyUp(bIsHandled, iVKeyCode, iScanCode, lASCII)
+                    UpdateKeyState(iVKeyCode, False)
             End Select
 
             If bIsHandled Then
