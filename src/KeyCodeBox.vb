@@ -1124,6 +1124,7 @@ Public Class KeyCodeBox
                                                 For j = i To (m_lKeyTableCount - 2)
                                                     m_tKeys(j) = m_tKeys(j + 2)
                                                 Next
+                                                j = i
                                                 m_lKeyTableCount = m_lKeyTableCount - 2
                                                 i = i - 1
                                             Loop

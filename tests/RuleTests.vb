@@ -3,6 +3,7 @@ Public Class RuleTests
 
     Private Const VK_Y As Byte = Host.VK_A, SC_Y As Byte = Host.SC_A
     Private Const VK_CAPITAL As Byte = &H14, SC_CAPITAL As Byte = &H3A
+    Private Const VK_X As Byte = &H58, SC_X As Byte = &H2D
 
     <Fact>
     Public Sub FoldsModifiersOnlyAroundWhatTheyExplainAndBackSpaceRestores()
@@ -26,6 +27,16 @@ Public Class RuleTests
                 .Up(Host.VK_SHIFT, Host.SC_SHIFT)
                 Assert.Equal("F1 1E F1 30 F2 1E FF", .Hex())
                 .Up(Host.VK_B, Host.SC_B)
+                ' After B's pair folds, X's down is compared with the entry beside it, not a stale one.
+                .Click("cmdClear")
+                .Down(VK_X, SC_X)
+                .Down(Host.VK_B, Host.SC_B)
+                .Down(Host.VK_SHIFT, Host.SC_SHIFT)
+                .Up(Host.VK_B, Host.SC_B)
+                .Press(Host.VK_A, Host.SC_A)
+                .Up(VK_X, SC_X)
+                .Up(Host.VK_SHIFT, Host.SC_SHIFT)
+                Assert.Equal("F1 2D 41 F2 2D FF", .Hex())
             End With
         End Using
     End Sub
