@@ -2363,7 +2363,7 @@ LError:
 
                         If bIsWithKeyUp Then
                             If lDownCnt >= UBound(lScanCodes) Then
-                                ReDim lScanCodes(0 To (lDownCnt + 15))
+                                ReDim Preserve lScanCodes(0 To (lDownCnt + 15))
                             End If
                             ' Slots of released keys hold -1 and are reused before the list grows.
                             lIdx = FoundScanCodeIndex(lScanCodes, lDownCnt, -1)
