@@ -2819,9 +2819,9 @@ LError:
                         '  {}|<>
                         Case "<"c, "{"c
                             bIsConcat = True
-                            If sbTag.Length = 0 Then
-                                bFlagCode = ChrW(0)
-                            Else
+                            ' Directly after an opener the first one stays held, so both are
+                            ' written below as text.
+                            If sbTag.Length <> 0 Then
                                 ' New <<TAG>>.
                                 bFlagCode = sLastTag
                             End If
@@ -2971,6 +2971,15 @@ LError:
                 End If
 
             Next
+
+            ' A tag still open at the end is text: its opener and what followed it. Each takes
+            ' a character of the input, so the bytes still fit in front of the terminator.
+            If bFlagCode <> ChrW(0) Then
+                For Each sLastTag In bFlagCode & sbTag.ToString
+                    bBytes(lByteIdx) = CByte(Asc(sLastTag))
+                    lByteIdx = lByteIdx + 1
+                Next
+            End If
 
             ' The stream always ends with &HFF, which is where SetValues stops.
             If lByteIdx >= bBytes.Length Then

@@ -101,6 +101,8 @@ Public Class JobTests
                 Dim bBytes() As Byte = KeyCodeBox.TextWithKeyCodeToBytes(KeyCodeBox.KeyCodeTypeConstants.KeyCodeHID, "x{Insert}<TAB>")
                 Assert.Equal(New Byte() {&H78, &HF3, &H49, &HF0, &H9, &HFF}, bBytes.Take(6).ToArray())
                 Assert.Equal("x{Insert}<TAB>", KeyCodeBox.TextWithKeyCodeToString(KeyCodeBox.KeyCodeTypeConstants.KeyCodeHID, bBytes))
+                ' Text, not tags: an opener right after an opener, and a tag left open at the end.
+                Assert.Equal("<<x{ab", Text.Encoding.ASCII.GetString(KeyCodeBox.TextWithKeyCodeToBytes(KeyCodeBox.KeyCodeTypeConstants.KeyCodeSet1, "<<x{ab"), 0, 6))
             End With
         End Using
     End Sub
