@@ -1076,14 +1076,14 @@ Friend Module modKeyCodes
         If ImmIsIME(hKBLayout) = 1 Then
             lLen = 256
             szDescription = New String(vbNullChar, lLen)
-            ' ImmGetDescriptionA returns the bytes copied, and the description is appended
-            ' only when that is above 0.
+            ' ImmGetDescriptionA returns the bytes copied without the terminating null, and
+            ' the description is appended only when that is above 0.
             lResult = ImmGetDescription(hKBLayout, szDescription, lLen)
             If lResult > 0 Then
-                lLen = lResult
+                lLen = lResult + 1
                 szDescription = New String(vbNullChar, lLen)
                 lResult = ImmGetDescription(hKBLayout, szDescription, lLen)
-                szName = szName & " - " & szDescription
+                szName = szName & " - " & getStringFromSZ(szDescription)
             End If
         End If
 
@@ -1883,6 +1883,17 @@ Friend Module modKeyCodes
                 End If
             End If
         Next
+        ' A last row with fewer than lMaxCountPerRow entries is still pending. Neither it nor
+        ' the rows before it carry comments, since those need one entry per row.
+        If Len(szDataSeperate) > 0 Then
+            If Len(szResult) = 0 Then
+                szResult = szDataSeperate
+            ElseIf lCodeFormat = KBCodeFormatConstants.KB_CODE_FMT_ASM Then
+                szResult = szResult & vbCrLf & szDataSeperate
+            Else
+                szResult = szResult & "," & vbCrLf & szDataSeperate
+            End If
+        End If
         ' When no entry was written the result stays Nothing: there is no header, no error
         ' list and no message box.
         If Len(szResult) > 0 Then
@@ -2032,16 +2043,25 @@ Friend Module modKeyCodes
                     "// Code Type: " & szHKBCodeType
                 szTempResult = szTempResult & vbCrLf & _
                     "// Flag Bit Meaning:"
-                szTempResult = szTempResult & vbCrLf &
-                      "// 0 Either SHIFT key is pressed."
-                szTempResult = szTempResult & vbCrLf &
-                    "// 1 Either CTRL key is pressed."
+                If bExchangeCtrlAndShift Then
+                    szTempResult = szTempResult & vbCrLf & _
+                        "// 0 Either CTRL key is pressed."
+                    szTempResult = szTempResult & vbCrLf & _
+                        "// 1 Either SHIFT key is pressed."
+                Else
+                    szTempResult = szTempResult & vbCrLf &
+                          "// 0 Either SHIFT key is pressed."
+                    szTempResult = szTempResult & vbCrLf &
+                        "// 1 Either CTRL key is pressed."
+                End If
                 szTempResult = szTempResult & vbCrLf & _
                     "// 2 Either ALT key is pressed."
                 szTempResult = szTempResult & vbCrLf & _
                     "// 3 The Hankaku key is pressed"
                 szTempResult = szTempResult & vbCrLf & _
                     "// 4 Press the space after pessing some key"
+                szTempResult = szTempResult & vbCrLf & _
+                    "// 5 Set CapsLock by KB_FLAG_CAPSLOCK"
                 szTempResult = szTempResult & vbCrLf & _
                     "// 6 The CapsLock effect Shift features"
                 szTempResult = szTempResult & vbCrLf & _
