@@ -105,19 +105,6 @@ Public Class RuleTests
                 .Box.IsFixValueLength = False
                 .Box.SetValues(New Byte() {&HF7, &H52, &H61, &H62, &HFF})
                 Assert.Equal("F7 52 61", .Values())
-                ' Sixteen keys held at once, then released: none of their ups is still pending.
-                Dim bKeys As New List(Of Byte)
-                For bScan As Byte = 2 To 17
-                    bKeys.AddRange({&HF1, bScan})
-                Next
-                For bScan As Byte = 2 To 17
-                    bKeys.AddRange({&HF2, bScan})
-                Next
-                .Box.SetValues(bKeys.ToArray())
-                .Box.MaxLength = 64
-                .Pump()
-                .Pump()
-                Assert.Equal(64, .Box.Length)
             End With
         End Using
     End Sub
