@@ -177,7 +177,7 @@ Public Class KeyCodeBox
     ''' 00, which SetValues reads as A followed by three NUL characters. Any other type gives
     ''' Nothing, which SetValues turns into an empty list.
     ''' </summary>
-    Private Shared Function m_bVarToBytes(ByVal oData As Object) As Byte()
+    Private Shared Function VarToBytes(ByVal oData As Object) As Byte()
 
         Dim bBytes() As Byte = Nothing
 
@@ -214,14 +214,14 @@ Public Class KeyCodeBox
 
         End If
 
-        m_bVarToBytes = bBytes
+        VarToBytes = bBytes
 
     End Function
 
 #End Region
 
 
-#Region "Public Properites Of KeyCodeBox"
+#Region "Public Properties Of KeyCodeBox"
 
     Public Event OnValueChanged As OnValueChangedEventHandler
 
@@ -380,7 +380,7 @@ Public Class KeyCodeBox
         Set(ByVal oData As Object)
             Dim bBytes() As Byte
 
-            bBytes = m_bVarToBytes(oData)
+            bBytes = VarToBytes(oData)
             Me.SetValues(bBytes)
 
         End Set
@@ -435,7 +435,7 @@ Public Class KeyCodeBox
             ' every key through.
             If (Not m_bIsLocked) AndAlso m_bIsGetFocus Then
                 With m_oKeybdHook
-                    .SetFoucs()
+                    .SetFocus()
                     .HookKeyboard()
                 End With
             End If
@@ -742,7 +742,7 @@ Public Class KeyCodeBox
             If m_bIsGetFocus Then
 
                 With m_oKeybdHook
-                    .SetFoucs()
+                    .SetFocus()
                     .HookKeyboard()
                 End With
 
@@ -779,7 +779,7 @@ Public Class KeyCodeBox
 
     End Sub
 
-    Private Sub txtViewSG_SelectionChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles txtView.SelectionChanged
+    Private Sub txtView_SelectionChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles txtView.SelectionChanged
         ViewSelChanged(txtView)
     End Sub
 
@@ -1645,16 +1645,16 @@ LError:
 
     End Function
 
-    Private Function IntegerToHex(ByVal iValue As Integer, Optional ByVal iLenght As Integer = 2) As String
+    Private Function IntegerToHex(ByVal iValue As Integer, Optional ByVal iLength As Integer = 2) As String
 
         Dim iLen As Integer
 
-        ' Keeps only the rightmost iLenght digits, so wide or negative values still fill a fixed
+        ' Keeps only the rightmost iLength digits, so wide or negative values still fill a fixed
         ' width: &H1F5 gives F5, -1 gives FF.
-        IntegerToHex = iValue.ToString("X").PadLeft(iLenght, "0"c)
+        IntegerToHex = iValue.ToString("X").PadLeft(iLength, "0"c)
         iLen = IntegerToHex.Length
-        If iLen > iLenght Then
-            IntegerToHex = Mid(IntegerToHex, iLen - iLenght + 1)
+        If iLen > iLength Then
+            IntegerToHex = Mid(IntegerToHex, iLen - iLength + 1)
         End If
 
     End Function

@@ -103,7 +103,7 @@ Friend Class KeybdHook
     ''' Takes the current key state from Windows, so keys already held and the lock toggles are
     ''' right from the first event.
     ''' </summary>
-    Public Sub SetFoucs()
+    Public Sub SetFocus()
         GetKeyboardState(m_bKeyStates(0))
     End Sub
 
