@@ -1073,11 +1073,11 @@ Public Class KeyCodeBox
                             bShiftKeys = 0
                             Select Case lVirtualKey
                                 Case VK_LSHIFT, VK_RSHIFT
-                                    bShiftKeys = 1
+                                    bShiftKeys = KB_FLAG_SHIFT
                                 Case VK_LCONTROL, VK_RCONTROL
-                                    bShiftKeys = 2
+                                    bShiftKeys = KB_FLAG_CTRL
                                 Case VK_LMENU, VK_RMENU
-                                    bShiftKeys = 4
+                                    bShiftKeys = KB_FLAG_ALT
                             End Select
 
                             ' Releasing Shift, Ctrl or Alt: if everything since its down is
@@ -1204,12 +1204,12 @@ Public Class KeyCodeBox
                                     ' Last resort: an earlier entry of this key with the same
                                     ' character becomes a press, as long as only character entries
                                     ' lie between. For a modifier's up the walk also stops at an
-                                    ' entry whose bKeyFlag is not 1.
+                                    ' entry whose bKeyFlag is not KB_FLAG_SHIFT.
                                     For k = (m_lKeyTableCount - 1) To 0 Step -1
                                         With m_tKeys(k)
                                             If .lASCII = -1 Then
                                                 Exit For
-                                            ElseIf (.bKeyFlag <> 1) AndAlso bShiftKeys <> 0 Then
+                                            ElseIf (.bKeyFlag <> KB_FLAG_SHIFT) AndAlso bShiftKeys <> 0 Then
                                                 Exit For
                                             ElseIf .lScanCode = lScanCode AndAlso .lASCII = lASCII Then
                                                 .lStatus = CODE_STATUS_PRESS
@@ -1260,11 +1260,11 @@ Public Class KeyCodeBox
                                 .szName = ToASCIIName(CByte(lASCII))
                             Case 32 To CODE_END_OF_CODE
                                 ' With Caps Lock on, a key name containing lower-case letters
-                                ' toggles bit 1 of bKeyFlag, since Caps Lock inverts whether Shift
-                                ' is needed for letters.
+                                ' toggles KB_FLAG_SHIFT in bKeyFlag, since Caps Lock inverts
+                                ' whether Shift is needed for letters.
                                 If szKeyName <> UCase(szKeyName) Then
                                     If m_oKeybdHook.GetKeyState(VK_CAPITAL) = 1 Then
-                                        .bKeyFlag = CByte(.bKeyFlag Xor 1)
+                                        .bKeyFlag = CByte(.bKeyFlag Xor KB_FLAG_SHIFT)
                                     End If
                                 End If
                                 .szName = szKeyName
@@ -1345,24 +1345,24 @@ LError:
 
                         Select Case .lVirtualKey
                             Case VK_LSHIFT, VK_RSHIFT
-                                If (bNowWhatKeysSum1 And 1) = 0 Then
-                                    bNowWhatKeysSum1 = (bNowWhatKeysSum1 Or 1)
+                                If (bNowWhatKeysSum1 And KB_FLAG_SHIFT) = 0 Then
+                                    bNowWhatKeysSum1 = (bNowWhatKeysSum1 Or KB_FLAG_SHIFT)
                                     lAfterCnt1 = lAfterCnt1 + 1
                                 Else
                                     Exit For
                                 End If
 
                             Case VK_LCONTROL, VK_RCONTROL
-                                If (bNowWhatKeysSum1 And 2) = 0 Then
-                                    bNowWhatKeysSum1 = (bNowWhatKeysSum1 Or 2)
+                                If (bNowWhatKeysSum1 And KB_FLAG_CTRL) = 0 Then
+                                    bNowWhatKeysSum1 = (bNowWhatKeysSum1 Or KB_FLAG_CTRL)
                                     lAfterCnt1 = lAfterCnt1 + 1
                                 Else
                                     Exit For
                                 End If
 
                             Case VK_LMENU, VK_RMENU
-                                If (bNowWhatKeysSum1 And 4) = 0 Then
-                                    bNowWhatKeysSum1 = (bNowWhatKeysSum1 Or 4)
+                                If (bNowWhatKeysSum1 And KB_FLAG_ALT) = 0 Then
+                                    bNowWhatKeysSum1 = (bNowWhatKeysSum1 Or KB_FLAG_ALT)
                                     lAfterCnt1 = lAfterCnt1 + 1
                                 Else
                                     Exit For
@@ -1415,24 +1415,24 @@ LError:
 
                             Select Case .lVirtualKey
                                 Case VK_LSHIFT, VK_RSHIFT
-                                    If (bNowWhatKeysSum2 And 1) = 0 Then
-                                        bNowWhatKeysSum2 = (bNowWhatKeysSum2 Or 1)
+                                    If (bNowWhatKeysSum2 And KB_FLAG_SHIFT) = 0 Then
+                                        bNowWhatKeysSum2 = (bNowWhatKeysSum2 Or KB_FLAG_SHIFT)
                                         lAfterCnt2 = lAfterCnt2 + 1
                                         lLowPos = i
                                     Else
                                         Exit For
                                     End If
                                 Case VK_LCONTROL, VK_RCONTROL
-                                    If (bNowWhatKeysSum2 And 2) = 0 Then
-                                        bNowWhatKeysSum2 = (bNowWhatKeysSum2 Or 2)
+                                    If (bNowWhatKeysSum2 And KB_FLAG_CTRL) = 0 Then
+                                        bNowWhatKeysSum2 = (bNowWhatKeysSum2 Or KB_FLAG_CTRL)
                                         lAfterCnt2 = lAfterCnt2 + 1
                                         lLowPos = i
                                     Else
                                         Exit For
                                     End If
                                 Case VK_LMENU, VK_RMENU
-                                    If (bNowWhatKeysSum2 And 4) = 0 Then
-                                        bNowWhatKeysSum2 = (bNowWhatKeysSum2 Or 4)
+                                    If (bNowWhatKeysSum2 And KB_FLAG_ALT) = 0 Then
+                                        bNowWhatKeysSum2 = (bNowWhatKeysSum2 Or KB_FLAG_ALT)
                                         lAfterCnt2 = lAfterCnt2 + 1
                                         lLowPos = i
                                     Else
@@ -1517,24 +1517,24 @@ LError:
 
                         Select Case .lVirtualKey
                             Case VK_LSHIFT, VK_RSHIFT
-                                If (bWhatKeysSum And 1) = 0 Then
-                                    bWhatKeysSum = (bWhatKeysSum Or 1)
+                                If (bWhatKeysSum And KB_FLAG_SHIFT) = 0 Then
+                                    bWhatKeysSum = (bWhatKeysSum Or KB_FLAG_SHIFT)
                                     lAfterUpCnt = lAfterUpCnt + 1
                                 Else
                                     Exit For
                                 End If
 
                             Case VK_LCONTROL, VK_RCONTROL
-                                If (bWhatKeysSum And 2) = 0 Then
-                                    bWhatKeysSum = (bWhatKeysSum Or 2)
+                                If (bWhatKeysSum And KB_FLAG_CTRL) = 0 Then
+                                    bWhatKeysSum = (bWhatKeysSum Or KB_FLAG_CTRL)
                                     lAfterUpCnt = lAfterUpCnt + 1
                                 Else
                                     Exit For
                                 End If
 
                             Case VK_LMENU, VK_RMENU
-                                If (bWhatKeysSum And 4) = 0 Then
-                                    bWhatKeysSum = (bWhatKeysSum Or 4)
+                                If (bWhatKeysSum And KB_FLAG_ALT) = 0 Then
+                                    bWhatKeysSum = (bWhatKeysSum Or KB_FLAG_ALT)
                                     lAfterUpCnt = lAfterUpCnt + 1
                                 Else
                                     Exit For
@@ -1565,8 +1565,8 @@ LError:
 
                         Select Case .lVirtualKey
                             Case VK_LSHIFT, VK_RSHIFT
-                                If (bNowWhatKeysSum And 1) = 0 Then
-                                    bNowWhatKeysSum = (bNowWhatKeysSum Or 1)
+                                If (bNowWhatKeysSum And KB_FLAG_SHIFT) = 0 Then
+                                    bNowWhatKeysSum = (bNowWhatKeysSum Or KB_FLAG_SHIFT)
                                     lLowPos = i
                                     lLen = lLen + 1
                                 Else
@@ -1574,8 +1574,8 @@ LError:
                                 End If
 
                             Case VK_LCONTROL, VK_RCONTROL
-                                If (bNowWhatKeysSum And 2) = 0 Then
-                                    bNowWhatKeysSum = (bNowWhatKeysSum Or 2)
+                                If (bNowWhatKeysSum And KB_FLAG_CTRL) = 0 Then
+                                    bNowWhatKeysSum = (bNowWhatKeysSum Or KB_FLAG_CTRL)
                                     lLowPos = i
                                     lLen = lLen + 1
                                 Else
@@ -1583,8 +1583,8 @@ LError:
                                 End If
 
                             Case VK_LMENU, VK_RMENU
-                                If (bNowWhatKeysSum And 4) = 0 Then
-                                    bNowWhatKeysSum = (bNowWhatKeysSum Or 4)
+                                If (bNowWhatKeysSum And KB_FLAG_ALT) = 0 Then
+                                    bNowWhatKeysSum = (bNowWhatKeysSum Or KB_FLAG_ALT)
                                     lLowPos = i
                                     lLen = lLen + 1
                                 Else
@@ -1705,10 +1705,10 @@ LError:
                 Select Case m_tKeys(i).lVirtualKey
                     Case VK_SNAPSHOT
                         bIsException = True
-                        iScanCode = &H1S
+                        iScanCode = EXCEPTION_KEY_SNAPSHOT
                     Case VK_PAUSE
                         bIsException = True
-                        iScanCode = &H0S
+                        iScanCode = EXCEPTION_KEY_PAUSE
                 End Select
             End If
 
@@ -1843,10 +1843,10 @@ LError:
                 Select Case m_tKeys(i).lVirtualKey
                     Case VK_SNAPSHOT
                         bIsException = True
-                        iScanCode = &H1S
+                        iScanCode = EXCEPTION_KEY_SNAPSHOT
                     Case VK_PAUSE
                         bIsException = True
-                        iScanCode = &H0S
+                        iScanCode = EXCEPTION_KEY_PAUSE
                 End Select
             End If
 
@@ -1998,7 +1998,7 @@ LError:
                         .szName = ToASCIIName(bValueBytes(i))
                     End With
                     m_lKeyTableCount = (m_lKeyTableCount + 1)
-                ElseIf bValueBytes(i) = &HFFS Then
+                ElseIf bValueBytes(i) = CODE_END_OF_CODE Then
                     ' End of Bytes.
                     Exit For
                 Else
@@ -2012,7 +2012,7 @@ LError:
                         ' &HF4 has the extended bit set, so it must be told apart before the bit
                         ' is read as extended. For HID no mark is treated as extended or
                         ' exceptional.
-                        If lEscMark = &HF4S Then
+                        If lEscMark = CODE_EXCEPTION_KEY Then
                             bIsException = True
                         Else
                             bIsExtendKey = True
@@ -2055,10 +2055,10 @@ LError:
                             ' The top two bits give the status and the low six bits pick the key:
                             ' F4 41 is a Print Screen down, F4 C0 a Pause press.
                             Select Case (.lScanCode And &H3FS)
-                                Case 1
+                                Case EXCEPTION_KEY_SNAPSHOT
                                     .lScanCode = SCAN_CODE1_SNAPSHOT
                                     .lVirtualKey = VK_SNAPSHOT
-                                Case 0
+                                Case EXCEPTION_KEY_PAUSE
                                     .lScanCode = SCAN_CODE1_PAUSE
                                     .lVirtualKey = VK_PAUSE
                             End Select
@@ -2189,12 +2189,10 @@ LError:
                             ' Presses just before the removed one get their character back from
                             ' lOriginalASCII, undoing CheckShiftKeys. The walk stops at the first
                             ' entry that is not a press or never had a character.
-                            lScanCode = j
-
-                            If m_tKeys(lScanCode).lStatus = CODE_STATUS_PRESS Then
-                                If m_tKeys(lScanCode).lOriginalASCII <> -1 Then
+                            If m_tKeys(j).lStatus = CODE_STATUS_PRESS Then
+                                If m_tKeys(j).lOriginalASCII <> -1 Then
                                     bIsOk = True
-                                    With m_tKeys(lScanCode)
+                                    With m_tKeys(j)
                                         .lASCII = .lOriginalASCII
                                         .szName = ToASCIIName(CByte(.lASCII))
                                     End With
@@ -2623,9 +2621,9 @@ LError:
                         ' Exception byte: the top two bits give the status, and the low six bits
                         ' are 1 for Print Screen or 0 for Pause.
                         Select Case lScanCode And &H3FS
-                            Case 1
+                            Case EXCEPTION_KEY_SNAPSHOT
                                 lScanCode = SCAN_CODE1_SNAPSHOT
-                            Case 0
+                            Case EXCEPTION_KEY_PAUSE
                                 lScanCode = SCAN_CODE1_PAUSE
                         End Select
                     Else
@@ -2890,7 +2888,7 @@ LError:
                                         lScanCode = &HC0
                                         lKeyActivity = CODE_EXCEPTION_KEY
                                     Case SCAN_CODE1_SNAPSHOT
-                                        lScanCode = ((lKeyActivity And &H3) << 6) Or &H1
+                                        lScanCode = ((lKeyActivity And CODE_KEY_STATUS_MASK) << 6) Or EXCEPTION_KEY_SNAPSHOT
                                         lKeyActivity = CODE_EXCEPTION_KEY
                                 End Select
                         End Select
