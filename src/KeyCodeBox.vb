@@ -2080,7 +2080,7 @@ LError:
                             If .lScanCode = SCAN_CODE1_PAUSE Then
                                 .lVirtualKey = VK_PAUSE
                             Else
-                                .lVirtualKey = ScanCode1ToVirktualKey(TableSet1ToSysSet1(.lScanCode))
+                                .lVirtualKey = ScanCode1ToVirtualKey(TableSet1ToSysSet1(.lScanCode))
                             End If
                         End If
                         .lStatus = lEscMark

@@ -671,10 +671,10 @@ Friend Module modKeyCodes
     ''' <param name="lScanCode1"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function ScanCode1ToVirktualKey(lScanCode1 As Integer) As Integer
+    Public Function ScanCode1ToVirtualKey(lScanCode1 As Integer) As Integer
         ' Map type 1 turns a scan code into a virtual key using the calling thread's current
         ' layout, not a chosen one. A result of 0 means no mapping.
-        ScanCode1ToVirktualKey = MapVirtualKeyEx(lScanCode1, 1, GetCurrentKeyLayout())
+        ScanCode1ToVirtualKey = MapVirtualKeyEx(lScanCode1, 1, GetCurrentKeyLayout())
     End Function
 
     ''' <summary>
@@ -726,17 +726,17 @@ Friend Module modKeyCodes
     ''' <remarks></remarks>
     Public Function GetKeyNameEx(iScanCode As Integer) As String
         Dim lResult As Integer
-        Dim lLen_Renamed As Integer = 32
+        Dim lLen As Integer = 32
         Dim szString As String
 
         ' The 32-character buffer includes the terminating null, so names are cut to at most
         ' 31 characters.
-        szString = New String(vbNullChar, lLen_Renamed)
+        szString = New String(vbNullChar, lLen)
         ' GetKeyNameText takes the lParam layout of a key message: scan code in bits 16 to 23
         ' and the extended flag in bit 24. Shifting left 16 moves the table's &H100 bit into
         ' bit 24, e.g. Insert &H152 becomes &H1520000.
         iScanCode = iScanCode << 16
-        lResult = GetKeyNameText(iScanCode, szString, lLen_Renamed)
+        lResult = GetKeyNameText(iScanCode, szString, lLen)
         GetKeyNameEx = getStringFromSZ(szString)
     End Function
 
@@ -1095,11 +1095,11 @@ Friend Module modKeyCodes
     ''' </summary>
     ''' <param name="hKBLayouts">The keyboard layout identifiers.</param>
     ''' <param name="szKBLayoutNames">The names of the keyboard layouts.</param>
-    ''' <param name="bIsWithLocaleEnglsihName">True to put the English name of the locale in front of the name.</param>
+    ''' <param name="bIsWithLocaleEnglishName">True to put the English name of the locale in front of the name.</param>
     ''' <returns>The number of the keyboard layouts.</returns>
     ''' <remarks></remarks>
     Public Function GetKeyboardLayouts(ByRef hKBLayouts() As Integer, ByRef szKBLayoutNames() As String, _
-                                       Optional bIsWithLocaleEnglsihName As Boolean = False) As Integer
+                                       Optional bIsWithLocaleEnglishName As Boolean = False) As Integer
         Dim hCurrentLayout As Integer
         Dim lIndex As Integer
         Dim lCount As Integer
@@ -1117,7 +1117,7 @@ Friend Module modKeyCodes
 
         For lIndex = 0 To lCount - 1
             szLayoutName = GetLayoutName(hKBLayouts(lIndex))
-            If bIsWithLocaleEnglsihName Then
+            If bIsWithLocaleEnglishName Then
                 szEnglishName = GetLCIDEnglishName(hKBLayouts(lIndex) And &HFFFF)
                 szKBLayoutNames(lIndex) = szEnglishName & " - " & szLayoutName
             Else
@@ -1134,18 +1134,18 @@ Friend Module modKeyCodes
     ''' Get the name of the keyboard layout.
     ''' </summary>
     ''' <param name="hKBL"></param>
-    ''' <param name="bIsWithLocaleEnglsihName"></param>
+    ''' <param name="bIsWithLocaleEnglishName"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetKeybaordLayoutName(hKBL As Integer, Optional bIsWithLocaleEnglsihName As Boolean = False) As String
+    Public Function GetKeyboardLayoutName(hKBL As Integer, Optional bIsWithLocaleEnglishName As Boolean = False) As String
         Dim szName As String = GetLayoutName(hKBL)
 
-        If bIsWithLocaleEnglsihName Then
+        If bIsWithLocaleEnglishName Then
             ' The English name goes in front, joined by " - ".
             szName = GetLCIDEnglishName(hKBL And &HFFFF) & " - " & szName
         End If
 
-        GetKeybaordLayoutName = szName
+        GetKeyboardLayoutName = szName
     End Function
 #End Region
 
@@ -1220,10 +1220,10 @@ Friend Module modKeyCodes
     ''' <remarks>Only used for KB_CODE_TYPE_HID and KB_CODE_TYPE_XCHG_CS_FLAG </remarks>
     Public Function GetASCIIKeyShift(lASCII As Integer) As Integer
         ' ASCII 3 is always reported as Ctrl, matching MakeKLTable.
-        Const CTRL_C_MASK As Integer = 3
+        Const ASCII_CTRL_C As Integer = 3
         Dim lKeyShift As Integer
 
-        If lASCII = CTRL_C_MASK Then
+        If lASCII = ASCII_CTRL_C Then
             lKeyShift = KB_FLAG_CTRL
         Else
             ' The high byte of VkKeyScanEx is the shift state. A character no key types gives
@@ -1274,10 +1274,10 @@ Friend Module modKeyCodes
                                 ByRef iKeyCodes() As Short) As Integer
         Dim bAbnormalKey As Boolean
         ' Both key-state arrays span indexes 0 to 256, and ToAsciiEx reads the first 256.
-        ' byte_ClearKeyStates is never written, so it is the all-keys-up state used to flush a
+        ' bClearKeyStates is never written, so it is the all-keys-up state used to flush a
         ' dead key with space.
-        Dim byte_TempKeyStates(256) As Byte
-        Dim byte_ClearKeyStates(256) As Byte
+        Dim bTempKeyStates(256) As Byte
+        Dim bClearKeyStates(256) As Byte
         Dim lASCII As Integer
         Dim lKBL_UsageID As Integer
         Dim iDefaultMapping As Short
@@ -1292,7 +1292,7 @@ Friend Module modKeyCodes
         Dim lCurrentShift As Integer
 
         Dim lKeyShift(6) As Integer
-        Dim iHMKLCode As Integer
+        Dim iSpaceScanCode As Integer
 
         ' iKeyCodes is replaced by 256 Shorts, one per character code 0 to 255. Each holds the
         ' flag bits in the high byte and the key code in the low byte. Example: 'a' on a US
@@ -1313,7 +1313,7 @@ Friend Module modKeyCodes
         ' This is the scan code of the space key in this layout (map type 0, virtual key 32).
         ' When a probe hits a dead key, space is typed with an all-up key state so the pending
         ' accent comes out as a character before the next probe.
-        iHMKLCode = MapVirtualKeyEx(32, 0, hKBL)
+        iSpaceScanCode = MapVirtualKeyEx(32, 0, hKBL)
         ' the translation success mean the key code from a to F character 
         For lASCII = 0 To 255
             ' Both shitf set to on , yes mean KB_FLAG_SHIFT or VK_LSHIFT is on 
@@ -1348,7 +1348,7 @@ Friend Module modKeyCodes
             lKBL_UsageID = MapVirtualKeyEx(lVirtualKey, 0, hKBL)
 
             ' The normal key status
-            Array.Clear(byte_TempKeyStates, 0, byte_TempKeyStates.Length)
+            Array.Clear(bTempKeyStates, 0, bTempKeyStates.Length)
             ' Set the flag about shift
             If (lCurrentShift And KB_FLAG_CTRL) <> 0 Then
                 ' A Ctrl combination loses the Hankaku bit, so it is not rewritten into an
@@ -1358,7 +1358,7 @@ Friend Module modKeyCodes
 
             If (lCurrentShift And KB_FLAG_HANKAKU) <> 0 Then
                 ' The low bit &H1 in a key-state byte means the key is toggled on.
-                byte_TempKeyStates(VK_HANKAKU) = &H1
+                bTempKeyStates(VK_HANKAKU) = &H1
             End If ' VK_HANKAKU
             ' shift
             If (lCurrentShift And KB_FLAG_SHIFT) <> 0 Then
@@ -1366,76 +1366,76 @@ Friend Module modKeyCodes
                 ' only supplies that number here and has no flag meaning in this array. Both
                 ' the generic and the left virtual key are set, so either check sees the
                 ' modifier.
-                byte_TempKeyStates(VK_SHIFT) = KB_FLAG_EXPAND_KEY
-                byte_TempKeyStates(VK_LSHIFT) = KB_FLAG_EXPAND_KEY
+                bTempKeyStates(VK_SHIFT) = KB_FLAG_EXPAND_KEY
+                bTempKeyStates(VK_LSHIFT) = KB_FLAG_EXPAND_KEY
             End If
             ' the ctrl
             If (lCurrentShift And KB_FLAG_CTRL) <> 0 Then
-                byte_TempKeyStates(VK_CONTROL) = KB_FLAG_EXPAND_KEY
-                byte_TempKeyStates(VK_LCONTROL) = KB_FLAG_EXPAND_KEY
+                bTempKeyStates(VK_CONTROL) = KB_FLAG_EXPAND_KEY
+                bTempKeyStates(VK_LCONTROL) = KB_FLAG_EXPAND_KEY
             End If
             ' the alt
             If (lCurrentShift And KB_FLAG_ALT) <> 0 Then
-                byte_TempKeyStates(VK_MENU) = KB_FLAG_EXPAND_KEY
-                byte_TempKeyStates(VK_LMENU) = KB_FLAG_EXPAND_KEY
+                bTempKeyStates(VK_MENU) = KB_FLAG_EXPAND_KEY
+                bTempKeyStates(VK_LMENU) = KB_FLAG_EXPAND_KEY
             End If
 
 
             ' The bug of MapVirtualKey must be fix when the key is dead key.
             If Not bAbnormalKey Then
                 ' First probe: the reported modifiers with CapsLock toggled on.
-                byte_TempKeyStates(VK_CAPITAL) = &H1
+                bTempKeyStates(VK_CAPITAL) = &H1
                 iBothShiftMapping = 0
                 ' Flag 1 tells ToAsciiEx a menu is active. It returns -1 for a dead key, 0 for
                 ' no character, or the count of characters written (1 or 2).
                 lBothShiftStatus = ToAsciiEx(lVirtualKey, lKBL_UsageID,
-                             byte_TempKeyStates(0), iBothShiftMapping, 1, hKBL)
+                             bTempKeyStates(0), iBothShiftMapping, 1, hKBL)
                 If lBothShiftStatus = -1 Then
                     ' Dead key: space is typed on a cleared key state so the accent is emitted
                     ' and the layout does not carry it into the next probe.
-                    lBothShiftStatus = ToAsciiEx(VK_SPACE, iHMKLCode, byte_ClearKeyStates(0),
+                    lBothShiftStatus = ToAsciiEx(VK_SPACE, iSpaceScanCode, bClearKeyStates(0),
                                        iBothShiftMapping, 0, hKBL)
                 End If
-                byte_TempKeyStates(VK_CAPITAL) = 0
+                bTempKeyStates(VK_CAPITAL) = 0
 
                 ' If both shift is off set capsLock to on and 
                 ' Set shift to on, and CTRL/ALT is the same as CapsLock
                 If (lCurrentShift And KB_FLAG_SHIFT) <> 0 Then
                     ' Second probe: CapsLock off and Shift inverted against what VkKeyScanEx
                     ' reported.
-                    byte_TempKeyStates(VK_SHIFT) = 0
-                    byte_TempKeyStates(VK_LSHIFT) = 0
+                    bTempKeyStates(VK_SHIFT) = 0
+                    bTempKeyStates(VK_LSHIFT) = 0
                 Else
-                    byte_TempKeyStates(VK_SHIFT) = KB_FLAG_EXPAND_KEY
-                    byte_TempKeyStates(VK_LSHIFT) = KB_FLAG_EXPAND_KEY
+                    bTempKeyStates(VK_SHIFT) = KB_FLAG_EXPAND_KEY
+                    bTempKeyStates(VK_LSHIFT) = KB_FLAG_EXPAND_KEY
                 End If
 
                 iNewMapping = 0
-                lNewStatus = ToAsciiEx(lVirtualKey, lKBL_UsageID, byte_TempKeyStates(0),
+                lNewStatus = ToAsciiEx(lVirtualKey, lKBL_UsageID, bTempKeyStates(0),
                              iNewMapping, 1, hKBL)
                 If (lNewStatus = -1) Then
-                    lNewStatus = ToAsciiEx(VK_SPACE, iHMKLCode, byte_ClearKeyStates(0), iNewMapping, 0, hKBL)
+                    lNewStatus = ToAsciiEx(VK_SPACE, iSpaceScanCode, bClearKeyStates(0), iNewMapping, 0, hKBL)
                 End If
 
                 ' Third probe: CapsLock off with the reported Shift state, which is the plain
                 ' way the character is typed.
                 If (lCurrentShift And KB_FLAG_SHIFT) <> 0 Then
-                    byte_TempKeyStates(VK_SHIFT) = KB_FLAG_EXPAND_KEY
-                    byte_TempKeyStates(VK_LSHIFT) = KB_FLAG_EXPAND_KEY
+                    bTempKeyStates(VK_SHIFT) = KB_FLAG_EXPAND_KEY
+                    bTempKeyStates(VK_LSHIFT) = KB_FLAG_EXPAND_KEY
                 Else
-                    byte_TempKeyStates(VK_SHIFT) = 0
-                    byte_TempKeyStates(VK_LSHIFT) = 0
+                    bTempKeyStates(VK_SHIFT) = 0
+                    bTempKeyStates(VK_LSHIFT) = 0
                 End If
 
                 iDefaultMapping = 0
-                lDefaultStatus = ToAsciiEx(lVirtualKey, lKBL_UsageID, byte_TempKeyStates(0),
+                lDefaultStatus = ToAsciiEx(lVirtualKey, lKBL_UsageID, bTempKeyStates(0),
                              iDefaultMapping, 1, hKBL)
                 ' On a dead key, if the space flush yields this very character, the entry
                 ' becomes the key followed by space (KB_FLAG_SPACE). Any other result marks
                 ' both the character and the scan code as KEY_ERROR_DEFINE (-1), which shows
                 ' up later as an error line in the text output.
                 If lDefaultStatus = -1 Then
-                    lDefaultStatus = ToAsciiEx(VK_SPACE, iHMKLCode, byte_ClearKeyStates(0), iDefaultMapping, 0, hKBL)
+                    lDefaultStatus = ToAsciiEx(VK_SPACE, iSpaceScanCode, bClearKeyStates(0), iDefaultMapping, 0, hKBL)
                     If lDefaultStatus > 0 And lASCII = iDefaultMapping Then
                         lCurrentShift = lCurrentShift Or KB_FLAG_SPACE
                     Else
@@ -1560,7 +1560,7 @@ Friend Module modKeyCodes
                                            lCodeFormat As KBCodeFormatConstants, _
                                            bIsUseWord As Boolean, lMaxCountPerRow As Integer, _
                                            bIsShowErrorMessage As Boolean, _
-                                           bIsWithLocaleEnglsihName As Boolean, _
+                                           bIsWithLocaleEnglishName As Boolean, _
                                            bIsDebugMode As Boolean) As String
 
 
@@ -1569,10 +1569,10 @@ Friend Module modKeyCodes
         Dim szExtraMessage As String = Nothing
         Dim szLineCommentHeader As String = Nothing
 
-        Dim szKeyScanCodeName As String
+        Dim szKeyFlagHex As String
         Dim szKeyAsciiName As String
         Dim szResult As String = Nothing
-        Dim szTemp As String
+        Dim szKeyScanCodeHex As String
         Dim szTempResult As String = Nothing
         Dim szCommentData As String = Nothing
 
@@ -1587,9 +1587,9 @@ Friend Module modKeyCodes
         Dim lResultCount2 As Integer
         Dim lResultCount As Integer
         Dim lASCII As Integer
+        Dim lKBL_UsageID As Integer
         Dim lKBL_KeyFlag As Integer
-        Dim lKBL_UsageID As Integer ' used to save the key code which is the value isn't correct
-        Dim lHMKLCode As Integer
+        Dim lScanCode1 As Integer
         Dim szHKBCodeType As String
         Dim szHKBLName As String
         Dim szHKBLLanguageID As String
@@ -1604,12 +1604,12 @@ Friend Module modKeyCodes
         ' written, including 0 and -1. Any other value names a second layout. Then only
         ' characters whose entry differs are written, each preceded by its ASCII code.
         If hDifferenceFromKBL = KB_DEFAULT_LAYOUT Then
-            szHKBLName = """" & GetKeybaordLayoutName(hKBL, bIsWithLocaleEnglsihName) & """"
+            szHKBLName = """" & GetKeyboardLayoutName(hKBL, bIsWithLocaleEnglishName) & """"
             ' The layout handle is shown as eight hex digits, e.g. &H4090409 prints as
             ' 0x04090409.
             szHKBLLanguageID = "0x" & Right("00000000" & Hex(hKBL), 8)
         Else
-            szHKBLName = """" & GetKeybaordLayoutName(hKBL, bIsWithLocaleEnglsihName) & """ difference from """ & GetKeybaordLayoutName(hDifferenceFromKBL, bIsWithLocaleEnglsihName) & """"
+            szHKBLName = """" & GetKeyboardLayoutName(hKBL, bIsWithLocaleEnglishName) & """ difference from """ & GetKeyboardLayoutName(hDifferenceFromKBL, bIsWithLocaleEnglishName) & """"
             szHKBLLanguageID = "0x" & Right("00000000" & Hex(hKBL), 8) & " difference from 0x" & Right("00000000" & Hex(hDifferenceFromKBL), 8)
         End If
 
@@ -1672,11 +1672,11 @@ Friend Module modKeyCodes
             End If
 
             If bIsChangedValue Then
-                lKBL_KeyFlag = iKeyCodes2(lASCII)
-                ' lKBL_UsageID receives the high byte, which holds the flags, and lKBL_KeyFlag
+                lKBL_UsageID = iKeyCodes2(lASCII)
+                ' lKBL_KeyFlag receives the high byte, which holds the flags, and lKBL_UsageID
                 ' keeps only the low byte, the key code. Example: &H401E gives flags &H40 and
                 ' code &H1E. The shift is arithmetic, so -1 stays -1 and prints as FF.
-                lKBL_UsageID = lKBL_KeyFlag >> 8
+                lKBL_KeyFlag = lKBL_UsageID >> 8
                 ' Show the error should be fix in the futrue.
                 If iKeyCodes2(lASCII) = KEY_ERROR_DEFINE Then
                     ' Entries of KEY_ERROR_DEFINE are still written, as flags FF and code FF,
@@ -1689,10 +1689,10 @@ Friend Module modKeyCodes
                         ToHex(lASCII, 2) & szBasicHHeader & " is error"
                 End If
 
-                ' Convert the key flag to a byte.
-                lKBL_KeyFlag = lKBL_KeyFlag And &HFF
-                szTemp = ToHex(lKBL_KeyFlag, 2)
-                szKeyScanCodeName = ToHex(lKBL_UsageID, 2)
+                ' Convert the key code to a byte.
+                lKBL_UsageID = lKBL_UsageID And &HFF
+                szKeyScanCodeHex = ToHex(lKBL_UsageID, 2)
+                szKeyFlagHex = ToHex(lKBL_KeyFlag, 2)
                 ' Key-file output is one line per character and ignores bIsUseWord and
                 ' lMaxCountPerRow.
                 If lCodeFormat = KBCodeFormatConstants.KB_CODE_FMT_KEY Then
@@ -1713,7 +1713,7 @@ Friend Module modKeyCodes
                     End Select
 
 
-                    szResult = szResult & " = " & lKBL_UsageID & ", &H" & szTemp
+                    szResult = szResult & " = " & lKBL_KeyFlag & ", &H" & szKeyScanCodeHex
                 Else
                     ' Process the result format.
                     If bIsUseWord Then
@@ -1736,7 +1736,7 @@ Friend Module modKeyCodes
                             szDataSeperate = szDataSeperate & ", "
                         End If
 
-                        szDataSeperate = szDataSeperate & szBasic0xHeader & szKeyScanCodeName & szTemp & szBasicHHeader
+                        szDataSeperate = szDataSeperate & szBasic0xHeader & szKeyFlagHex & szKeyScanCodeHex & szBasicHHeader
 
 
                     Else
@@ -1760,10 +1760,10 @@ Friend Module modKeyCodes
                         Else
                             szDataSeperate = szDataSeperate & ", "
                         End If
-                        szDataSeperate = szDataSeperate & szBasic0xHeader & szKeyScanCodeName & szBasicHHeader
+                        szDataSeperate = szDataSeperate & szBasic0xHeader & szKeyFlagHex & szBasicHHeader
 
                         ' Add the bytes values
-                        szDataSeperate = szDataSeperate & ", " & szBasic0xHeader & szTemp & szBasicHHeader
+                        szDataSeperate = szDataSeperate & ", " & szBasic0xHeader & szKeyScanCodeHex & szBasicHHeader
                     End If ' bIsUseWord
 
                     ' Show the comment data or the key comment
@@ -1779,25 +1779,25 @@ Friend Module modKeyCodes
                             ' An entry of 0 (no key) is labelled Undefine rather than named.
                             If (iKeyCodes2(lASCII) <> 0) Then
                                 ' Hankaku entries get no modifier letters.
-                                If (lKBL_UsageID And KB_FLAG_HANKAKU) = 0 Then
+                                If (lKBL_KeyFlag And KB_FLAG_HANKAKU) = 0 Then
                                     ' With the swap, bit 1 holds Shift and bit 0 holds Ctrl,
                                     ' so the letters are exchanged to name the real modifier.
                                     If (bExchangeCtrlAndShift = True) Then
-                                        If (lKBL_UsageID And KB_FLAG_CTRL) <> 0 Then
+                                        If (lKBL_KeyFlag And KB_FLAG_CTRL) <> 0 Then
                                             szCommentData = szCommentData & "+S"
                                         End If
-                                        If (lKBL_UsageID And KB_FLAG_SHIFT) <> 0 Then
+                                        If (lKBL_KeyFlag And KB_FLAG_SHIFT) <> 0 Then
                                             szCommentData = szCommentData & "+C"
                                         End If
                                     Else
-                                        If (lKBL_UsageID And KB_FLAG_CTRL) <> 0 Then
+                                        If (lKBL_KeyFlag And KB_FLAG_CTRL) <> 0 Then
                                             szCommentData = szCommentData & "+C"
                                         End If
-                                        If (lKBL_UsageID And KB_FLAG_SHIFT) <> 0 Then
+                                        If (lKBL_KeyFlag And KB_FLAG_SHIFT) <> 0 Then
                                             szCommentData = szCommentData & "+S"
                                         End If
                                     End If
-                                    If (lKBL_UsageID And KB_FLAG_ALT) <> 0 Then
+                                    If (lKBL_KeyFlag And KB_FLAG_ALT) <> 0 Then
                                         szCommentData = szCommentData & "+A"
                                     End If
                                 End If
@@ -1808,42 +1808,42 @@ Friend Module modKeyCodes
                                 ' GetKeyName is asked to try the &H100 variant as well.
                                 Select Case (lCodeType And &HFF)
                                     Case KBCodeTypeConstants.KB_CODE_TYPE_HID
-                                        lHMKLCode = HIDToScanCode1(CShort(lKBL_KeyFlag))
+                                        lScanCode1 = HIDToScanCode1(CShort(lKBL_UsageID))
                                     Case KBCodeTypeConstants.KB_CODE_TYPE_SET2
-                                        lHMKLCode = ScanCode2To1(CShort(lKBL_KeyFlag))
+                                        lScanCode1 = ScanCode2To1(CShort(lKBL_UsageID))
                                     Case Else
-                                        lHMKLCode = lKBL_KeyFlag
+                                        lScanCode1 = lKBL_UsageID
                                 End Select
 
                                 If Len(szCommentData) > 0 Then
                                     ' Mid drops the leading "+". Example: Shift and Alt on the
                                     ' A key give "{S+A}+" followed by the key name.
-                                    szCommentData = "{" & Mid(szCommentData, 2) & "}+" & GetKeyName(CShort(lHMKLCode), True)
+                                    szCommentData = "{" & Mid(szCommentData, 2) & "}+" & GetKeyName(CShort(lScanCode1), True)
                                 Else
-                                    szCommentData = GetKeyName(CShort(lHMKLCode), True)
+                                    szCommentData = GetKeyName(CShort(lScanCode1), True)
                                 End If
 
 
                                 ' Hankaku entries only say ALT+ASCII_Code, because MakeKLTable
                                 ' cleared every other flag for them.
-                                If lKBL_UsageID And KB_FLAG_HANKAKU Then
+                                If lKBL_KeyFlag And KB_FLAG_HANKAKU Then
                                     szCommentData = szCommentData & ", ALT+ASCII_Code"
                                 Else
-                                    If (lKBL_UsageID And KB_FLAG_SPACE) <> 0 Then
+                                    If (lKBL_KeyFlag And KB_FLAG_SPACE) <> 0 Then
                                         szCommentData = szCommentData & ", Space"
                                     End If
 
-                                    If (lKBL_UsageID And KB_FLAG_SET_CAPSLOCK) <> 0 Then
-                                        If (lKBL_UsageID And KB_FLAG_CAPSLOCK) <> 0 Then
+                                    If (lKBL_KeyFlag And KB_FLAG_SET_CAPSLOCK) <> 0 Then
+                                        If (lKBL_KeyFlag And KB_FLAG_CAPSLOCK) <> 0 Then
                                             szCommentData = szCommentData & ", Have to set CapsLock to on"
                                         Else
                                             szCommentData = szCommentData & ", Have to set CapsLock to off"
                                         End If
-                                    ElseIf (lKBL_UsageID And KB_FLAG_CAPSLOCK) <> 0 Then
+                                    ElseIf (lKBL_KeyFlag And KB_FLAG_CAPSLOCK) <> 0 Then
                                         szCommentData = szCommentData & ", CapsLock effect Shift"
                                     End If
 
-                                    If (lKBL_UsageID And KB_FLAG_EXPAND_KEY) <> 0 Then
+                                    If (lKBL_KeyFlag And KB_FLAG_EXPAND_KEY) <> 0 Then
                                         szCommentData = szCommentData & ", Expand Key"
                                     End If
                                 End If
