@@ -1246,9 +1246,9 @@ Friend Module modKeyCodes
         KB_CODE_TYPE_SET2 = 2 ''' <summary>Change the result to Scan Code Set 2(PS/2)</summary>
         KB_CODE_TYPE_TYPE_MASK = &HFF
         KB_CODE_TYPE_XCHG_CS_FLAG = &H100
-        KB_CODE_TYPE_HID_B = &H100 Or KB_CODE_TYPE_HID ''' <summary>Change the result to 8 bits HID usage ID, and exchange the CTRL key to Shift key</summary>
-        KB_CODE_TYPE_SET1_B = &H100 Or KB_CODE_TYPE_SET1
-        KB_CODE_TYPE_SET2_B = &H100 Or KB_CODE_TYPE_SET2
+        KB_CODE_TYPE_HID_B = KB_CODE_TYPE_XCHG_CS_FLAG Or KB_CODE_TYPE_HID ''' <summary>Change the result to 8 bits HID usage ID, and exchange the CTRL key to Shift key</summary>
+        KB_CODE_TYPE_SET1_B = KB_CODE_TYPE_XCHG_CS_FLAG Or KB_CODE_TYPE_SET1
+        KB_CODE_TYPE_SET2_B = KB_CODE_TYPE_XCHG_CS_FLAG Or KB_CODE_TYPE_SET2
     End Enum
     Public Enum KBCodeFormatConstants
         KB_CODE_FMT_C   ''' <summary>The kind of c language style</summary>
@@ -1310,10 +1310,10 @@ Friend Module modKeyCodes
         lKeyShift(5) = VK_LMENU
         lKeyShift(6) = VK_HANKAKU
 
-        ' This is the scan code of the space key in this layout (map type 0, virtual key 32).
+        ' This is the scan code of the space key in this layout (map type 0, VK_SPACE).
         ' When a probe hits a dead key, space is typed with an all-up key state so the pending
         ' accent comes out as a character before the next probe.
-        iSpaceScanCode = MapVirtualKeyEx(32, 0, hKBL)
+        iSpaceScanCode = MapVirtualKeyEx(VK_SPACE, 0, hKBL)
         ' the translation success mean the key code from a to F character 
         For lASCII = 0 To 255
             ' Both shitf set to on , yes mean KB_FLAG_SHIFT or VK_LSHIFT is on 
@@ -1478,7 +1478,7 @@ Friend Module modKeyCodes
             ' (unresolved dead key) is stored as it is.
             If lKBL_UsageID > 0 Then
                 ' All key's flags include the unknow key.
-                Select Case lCodeType And &HFF
+                Select Case lCodeType And KBCodeTypeConstants.KB_CODE_TYPE_TYPE_MASK
                     Case KBCodeTypeConstants.KB_CODE_TYPE_HID
                         ' The table lookups return -1 when the set 1 code has no row.
                         lKBL_UsageID = ScanCode1ToHID(lKBL_UsageID)
@@ -1806,7 +1806,7 @@ Friend Module modKeyCodes
                                 ' converted back. HIDToScanCode1 restores the &H7000 page.
                                 ' Because the extended bit was moved into the flags,
                                 ' GetKeyName is asked to try the &H100 variant as well.
-                                Select Case (lCodeType And &HFF)
+                                Select Case (lCodeType And KBCodeTypeConstants.KB_CODE_TYPE_TYPE_MASK)
                                     Case KBCodeTypeConstants.KB_CODE_TYPE_HID
                                         lScanCode1 = HIDToScanCode1(CShort(lKBL_UsageID))
                                     Case KBCodeTypeConstants.KB_CODE_TYPE_SET2
