@@ -506,7 +506,7 @@ Public Class KeyCodeBox
         ElseIf m_lKeyTableCount > 0 Then
 
             Dim i As Integer
-            Dim lShiftKeyDown As Generic.List(Of Integer) = New Generic.List(Of Integer)
+            Dim lKeyUps As Generic.List(Of Integer) = New Generic.List(Of Integer)
 
             For i = (m_lKeyTableCount - 1) To 0 Step -1
                 With m_tKeys(i)
@@ -520,17 +520,17 @@ Public Class KeyCodeBox
                         ' Alt
                     ElseIf .lStatus = KEY_STATUS_DOWN Then
 
-                        If lShiftKeyDown.Count = 0 Then
+                        If lKeyUps.Count = 0 Then
                             bIsTrue = True
                             Exit For
-                        ElseIf lShiftKeyDown(0) <> .lVirtualKey Then
+                        ElseIf lKeyUps(0) <> .lVirtualKey Then
                             bIsTrue = True
                             Exit For
                         End If
-                        lShiftKeyDown.RemoveAt(0)
+                        lKeyUps.RemoveAt(0)
 
                     ElseIf .lStatus = KEY_STATUS_UP Then
-                        lShiftKeyDown.Add(.lVirtualKey)
+                        lKeyUps.Add(.lVirtualKey)
                     End If
                 End With
             Next
@@ -1023,23 +1023,23 @@ Public Class KeyCodeBox
                         End If
 
                         If bIsOnly Then
-                            Dim lKeyUpIndex As Integer
+                            Dim lKeyDownIndex As Integer
                             Dim lKeyPressIndex As Integer
                             ' If the last entry is a press of another character and the entry
                             ' before it is a down with that same character and scan code, the
                             ' press is dropped before the new down is stored.
-                            lKeyUpIndex = (m_lKeyTableCount - 2)
-                            lKeyPressIndex = lKeyUpIndex + 1
+                            lKeyDownIndex = (m_lKeyTableCount - 2)
+                            lKeyPressIndex = lKeyDownIndex + 1
                             If lKeyPressIndex >= 0 Then
                                 With m_tKeys(lKeyPressIndex)
                                     If .lStatus = CODE_STATUS_PRESS Then
                                         bIsExist = (.lASCII = lASCII)
                                         If Not bIsExist Then
-                                            If lKeyUpIndex >= 0 Then
-                                                If m_tKeys(lKeyUpIndex).lStatus = CODE_STATUS_DOWN Then
-                                                    bIsExist = (m_tKeys(lKeyUpIndex).lASCII = m_tKeys(lKeyPressIndex).lASCII)
+                                            If lKeyDownIndex >= 0 Then
+                                                If m_tKeys(lKeyDownIndex).lStatus = CODE_STATUS_DOWN Then
+                                                    bIsExist = (m_tKeys(lKeyDownIndex).lASCII = m_tKeys(lKeyPressIndex).lASCII)
                                                     If bIsExist Then
-                                                        bIsExist = (m_tKeys(lKeyUpIndex).lScanCode = m_tKeys(lKeyPressIndex).lScanCode)
+                                                        bIsExist = (m_tKeys(lKeyDownIndex).lScanCode = m_tKeys(lKeyPressIndex).lScanCode)
                                                     End If
                                                     If bIsExist Then
                                                         m_lKeyTableCount = m_lKeyTableCount - 1
